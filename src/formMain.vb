@@ -825,6 +825,8 @@ Public Class formMain
                         pIPAddress = Mid(v, 5)
                     ElseIf v = "/CAL1" Then '20180926 S
                         pCalcMode = eCalcMode.nCalcM1
+                    ElseIf v = "/CALIB" Then
+                        pCalibmode = True
                     End If
                 Next
             End If
@@ -964,7 +966,7 @@ Public Class formMain
                 lbSTATUS.Text = "ERR:" & pErrorCode
 
             Case eMainStatus.nIDLE
-                btCALIB.Enabled = False
+                btCALIB.Enabled = pCalibmode
                 btMEAS.Enabled = Not pAutoMode
                 btSAVE.Enabled = False
                 btEXIT.Enabled = True
@@ -1127,6 +1129,9 @@ Public Class formMain
             If pSetting_ini = "_ERR_" Then
                 Return False
             End If
+            If Not iniSettingfromFile() Then
+                Return False
+            End If
 
             pLog = ChangePath(GetMyIniParam(my_ini, "File", "LOG_File"))
             If pLog = "_ERR_" Then
@@ -1151,6 +1156,10 @@ Public Class formMain
                 Return False
             End If
             '20170531 End
+            pCalibFile = ChangePath(GetMyIniParam(my_ini, "File", "Calib_File"))
+            If pCalibFile = "_ERR_" Then
+                Return False
+            End If
             pIPAddress = GetMyIniParam(my_ini, "Param", "LAN")
             ' LAN, PORT, AverageNum and LimitGain fall back to built-in defaults instead of
             ' failing.
@@ -2950,7 +2959,7 @@ RetryPixel:
         ans = ""
 
         If Not CmdSend_PLC(cmd, ans, 17) Then Exit Function
-        If Not ErrCheck_PLC(ans, "02", measnum) Then Exit Function
+        If Not ErrCheck_PLC(ans, "06", measnum) Then Exit Function
 
         waitloop(0.175)
 
