@@ -88,8 +88,9 @@ Public MustInherit Class Rig
     ''' the same columns reversed.
     ''' </summary>
     Protected Sub CheckGains(columns As Integer, order As String)
-        Dim csv = File.ReadAllLines(OutFile("GAIN.csv")).Skip(2).Select(Function(l) l.Split(","c).Skip(1).Select(Function(v) CSng(v)).ToArray()).ToArray()
-        Dim flip = File.ReadAllLines(OutFile("GAIN_FLIP.csv")).Skip(2).Select(Function(l) l.Split(","c).Skip(1).Select(Function(v) CSng(v)).ToArray()).ToArray()
+        Dim gains = Function(name As String) File.ReadAllLines(OutFile(name)).Skip(2).Select(Function(l) l.Split(","c).Skip(1).Select(Function(v) CSng(v)).ToArray()).ToArray()
+        Dim csv = gains("GAIN.csv")
+        Dim flip = gains("GAIN_FLIP.csv")
         Dim scc = File.ReadAllBytes(OutFile("GAIN.scc"))
         Dim sccFlip = File.ReadAllBytes(OutFile("GAIN_FLIP.scc"))
         Assert.Equal(columns, csv.Length)
