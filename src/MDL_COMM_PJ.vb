@@ -17,6 +17,7 @@ Module MDL_COMM_PJ
             IsPJCommRunning = True
             Return True
         Catch ex As Exception
+            objSck.Close()
             pErrorCode = "100"
             pErrorCmmt = "Socket Open Error!!"
             Return False

@@ -61,9 +61,9 @@ ByVal lpFileName As String) As Integer
                 value = GetPrivateProfileString(mSection, mKey, CHR_ERROR, ret, ret.Length, fname)
                 Dim rret As String = Left(ret, value)
                 If rret = CHR_ERROR Then
-                    ' Only a missing key numbered 0 yields CHR_ERROR. For any other number, the
-                    ' array read so far is returned.
-                    If num = 0 Then
+                    ' Only a missing first key (StartNum) yields CHR_ERROR. For any later number,
+                    ' the array read so far is returned.
+                    If num = StartNum Then
                         rcvbuf(0) = CHR_ERROR
                         Return rcvbuf
                     Else

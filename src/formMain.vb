@@ -973,7 +973,7 @@ Public Class formMain
                 lbINFO.Text = ""
                 lbSTATUS.Text = ""
                 lbAUTO.Text = CStr(IIf(pMeasMode = eMeasMode.nAuto, "AUTO", "MANUAL"))
-                lbMODE.Text = CStr(IIf(p4Kmode, "4K", "2K") & " " & chrRGBMode(pRGBMode))
+                lbMODE.Text = CStr(IIf(p4Kmode, "4K", "2K") & " " & If(pRGBMode = eRGBMode.nINIT, "", chrRGBMode(pRGBMode)))
                 lbPORT.Text = pIPAddress
 
             Case eMainStatus.nMEAS
@@ -1264,7 +1264,8 @@ Public Class formMain
             ' Here Pixel is the last column index, not the count. Pixel - P below therefore runs
             ' from the last column down to 0 for the flip file.
             Pixel = UBound(pCSVData, 2)
-
+            ' Without a channel order (no RGB_MODE, /GBR or /GRB) no gain can be written.
+            If pRGBMode = eRGBMode.nINIT Then Throw New Exception("No RGB_MODE")
 
             RGB = "Pixcel,Gain,," & vbCrLf & ",G,B,R" & vbCrLf
 
@@ -1677,7 +1678,7 @@ Public Class formMain
         RGtG_Y1 = Gsy * (RX1 + bwx + RZ1) * ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 / ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5
         RGtG_Z1 = (RX1 + bwx + RZ1) * ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 / ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 - RGtG_X1 - RGtG_Y1
 
-        If RGR_X1 > RX1 Then
+        If RGtR_X1 > RX1 Then
             RGR_X1 = RX1
             RGR_Y1 = bwx
             RGR_Z1 = RZ1
@@ -1700,7 +1701,7 @@ Public Class formMain
         GBtB_Y1 = Bsy * (GX1 + bwy + GZ1) * ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 / ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5
         GBtB_Z1 = (GX1 + bwy + GZ1) * ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 / ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 - GBtB_X1 - GBtB_Y1
 
-        If GBG_X1 > GX1 Then
+        If GBtG_X1 > GX1 Then
             GBG_X1 = GX1
             GBG_Y1 = bwy
             GBG_Z1 = GZ1
@@ -1723,7 +1724,7 @@ Public Class formMain
         BRtR_Y1 = Rsy * (BX1 + bwz + BZ1) * ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 / ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5
         BRtR_Z1 = (BX1 + bwz + BZ1) * ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 / ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 - BRtR_X1 - BRtR_Y1
 
-        If BRB_X1 > BX1 Then
+        If BRtB_X1 > BX1 Then
             BRB_X1 = BX1
             BRB_Y1 = bwz
             BRB_Z1 = BZ1

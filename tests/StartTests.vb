@@ -29,6 +29,10 @@ Public Class StartTests
         Edit("DC_UNI_ADJ2.ini", "END.csv=", "NO_END.csv=")
         Assert.Contains("MESSAGE=001:END.csv Setting Error!!", Run("SHOW", "/M"))
         Assert.False(File.Exists(OutFile("END.csv")))
+
+        ' a missing first numbered key reads as the error marker
+        Edit("DC_UNI_ADJ2.ini", "P1=64", "X1=64")
+        Assert.Equal({CHR_ERROR}, GetMyIniKeyNum(Path.Combine(Dir, "DC_UNI_ADJ2.ini"), "Pixel", "P"))
     End Sub
 
     <Fact>
@@ -41,5 +45,11 @@ Public Class StartTests
         ' the entries of position 5 for red, as the host typed them
         Assert.Equal(197.0F, LogRow("measure_brtR")(5))
         Assert.Equal({"""OK""", "", ""}, EndCsv())
+
+        ' without a channel order the window starts, and SAVE writes no gains
+        File.Delete(OutFile("GAIN.csv"))
+        Edit("DC_UNI_ADJ2.ini", "RGB_MODE=", "NO_RGB_MODE=")
+        Assert.Contains("STATUS=ERR:007" & vbLf & "INFO=ERR:genCSV Except.:No RGB_MODE", Run("MANUAL", "/M"))
+        Assert.False(File.Exists(OutFile("GAIN.csv")))
     End Sub
 End Class
