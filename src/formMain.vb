@@ -1116,9 +1116,9 @@ Public Class formMain
             Dim my_ini As String = execDriveName & "\" & MyIniFile
 
             pEND_CSV = ChangePath(GetMyIniParam(my_ini, "File", "END.csv"))
-            ' "_ERR_" is the value treated as a failed read. Only this failure sets "001" and
+            ' CHR_ERROR is the value treated as a failed read. Only this failure sets "001" and
             ' shows its own message.
-            If pEND_CSV = "_ERR_" Then
+            If pEND_CSV = CHR_ERROR Then
                 pErrorCode = "001"
                 pErrorCmmt = "END.csv Setting Error!!"
                 MsgBox(pErrorCode & ":" & pErrorCmmt, MsgBoxStyle.Critical)
@@ -1126,7 +1126,7 @@ Public Class formMain
             End If
 
             pSetting_ini = ChangePath(GetMyIniParam(my_ini, "File", "Setting.ini"))
-            If pSetting_ini = "_ERR_" Then
+            If pSetting_ini = CHR_ERROR Then
                 Return False
             End If
             If Not iniSettingfromFile() Then
@@ -1134,55 +1134,55 @@ Public Class formMain
             End If
 
             pLog = ChangePath(GetMyIniParam(my_ini, "File", "LOG_File"))
-            If pLog = "_ERR_" Then
+            If pLog = CHR_ERROR Then
                 Return False
             End If
 
             pOUT_CSV = ChangePath(GetMyIniParam(my_ini, "File", "CSV_File"))
-            If pOUT_CSV = "_ERR_" Then
+            If pOUT_CSV = CHR_ERROR Then
                 Return False
             End If
             pOUT_LUT_SCC = ChangePath(GetMyIniParam(my_ini, "File", "SCC_File"))
-            If pOUT_LUT_SCC = "_ERR_" Then
+            If pOUT_LUT_SCC = CHR_ERROR Then
                 Return False
             End If
             '20170531
             pOUT_FlipCSV = ChangePath(GetMyIniParam(my_ini, "File", "Flip_CSV_File"))
-            If pOUT_FlipCSV = "_ERR_" Then
+            If pOUT_FlipCSV = CHR_ERROR Then
                 Return False
             End If
             pOUT_FlipLUT_SCC = ChangePath(GetMyIniParam(my_ini, "File", "Flip_SCC_File"))
-            If pOUT_FlipLUT_SCC = "_ERR_" Then
+            If pOUT_FlipLUT_SCC = CHR_ERROR Then
                 Return False
             End If
             '20170531 End
             pCalibFile = ChangePath(GetMyIniParam(my_ini, "File", "Calib_File"))
-            If pCalibFile = "_ERR_" Then
+            If pCalibFile = CHR_ERROR Then
                 Return False
             End If
             pIPAddress = GetMyIniParam(my_ini, "Param", "LAN")
             ' LAN, PORT, AverageNum and LimitGain fall back to built-in defaults instead of
             ' failing.
-            If pIPAddress = "_ERR_" Then
+            If pIPAddress = CHR_ERROR Then
                 pIPAddress = "192.168.10.10"
             End If
             '
             w = GetMyIniParam(my_ini, "Param", "PORT")
-            If w = "_ERR_" Then
+            If w = CHR_ERROR Then
                 w = "43728"
             End If
             pLan_Port = CInt(w)
 
             'AverageNum
             w = GetMyIniParam(my_ini, "Param", "AverageNum")
-            If w = "_ERR_" Then
+            If w = CHR_ERROR Then
                 w = "3" ' 20180200
             End If
             pAveNum = CInt(w)
 
             'LimitGain
             w = GetMyIniParam(my_ini, "Param", "LimitGain")
-            If w = "_ERR_" Then
+            If w = CHR_ERROR Then
                 w = "0.8"  ' 20180200
             End If
             pLimiGain = CSng(w)
@@ -1198,7 +1198,7 @@ Public Class formMain
             Next
 
             Dim s() As String = GetMyIniKeyNum(my_ini, "Pixel", "P", 1)
-            If s(0) = "_ERR_" Then
+            If s(0) = CHR_ERROR Then
                 Return False
             End If
             ' Both sections must give exactly PixelNumber entries, otherwise loading fails.
@@ -1211,7 +1211,7 @@ Public Class formMain
             Next
 
             s = GetMyIniKeyNum(my_ini, "CL200_ID", "P", 1)
-            If s(0) = "_ERR_" Then
+            If s(0) = CHR_ERROR Then
                 Return False
             End If
             If pMainData.Length <> s.Length Then
@@ -1239,11 +1239,11 @@ Public Class formMain
     Public Function iniSettingfromFile() As Boolean
         Try
             pCL200_Port = GetMyIniParam(pSetting_ini, "COMM", "T10/CL200")
-            If pCL200_Port = "_ERR_" Then
+            If pCL200_Port = CHR_ERROR Then
                 Return False
             End If
             pPLC_Port = GetMyIniParam(pSetting_ini, "COMM", "PLC")
-            If pPLC_Port = "_ERR_" Then
+            If pPLC_Port = CHR_ERROR Then
                 Return False
             End If
             Return True
