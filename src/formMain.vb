@@ -328,9 +328,9 @@ Public Class formMain
                     ' Grid rows are eRow.nBrtR + p * 3 and so on: rows 1-3 for R, 4-6 for G and
                     ' 7-9 for B. For white (p = 3) the values land on rows 10-12, which the gain
                     ' loop later overwrites.
-                    DataGridView1(t, CInt(eRow.nBrtR + p * 3)).Value = pMainData(t).xy_x(p).ToString
-                    DataGridView1(t, CInt(eRow.nBrtG + p * 3)).Value = pMainData(t).xy_y(p).ToString
-                    DataGridView1(t, CInt(eRow.nBrtB + p * 3)).Value = pMainData(t).orgbrt(p).ToString
+                    DataGridView1(t, eRow.nBrtR + p * 3).Value = pMainData(t).xy_x(p).ToString
+                    DataGridView1(t, eRow.nBrtG + p * 3).Value = pMainData(t).xy_y(p).ToString
+                    DataGridView1(t, eRow.nBrtB + p * 3).Value = pMainData(t).orgbrt(p).ToString
 
                 Next
             Next
@@ -443,7 +443,7 @@ Public Class formMain
 
                 For t = 0 To 2
                     ' Rows 10 to 12 are the Gain rows.
-                    DataGridView1(p, CInt(eRow.nGainR + t + 6)).Value = pMainData(p).gain(t).ToString("0.0000")
+                    DataGridView1(p, eRow.nGainR + t + 6).Value = pMainData(p).gain(t).ToString("0.0000")
                 Next
 
             Next
@@ -492,7 +492,7 @@ Public Class formMain
                     Next
                     For t = 0 To PixelNumber - 1
                         pMainData(t).gain(p) = totalorgbrt / pMainData(t).normalRatio(p)
-                        DataGridView1(t, CInt(eRow.nGainR + p + 6)).Value = pMainData(t).gain(p).ToString("0.0000")
+                        DataGridView1(t, eRow.nGainR + p + 6).Value = pMainData(t).gain(p).ToString("0.0000")
 
                     Next
                 Next
@@ -510,18 +510,18 @@ Public Class formMain
                         ' Columns up to the first position extrapolate along the line through the
                         ' first two positions. For example, Pix 100 and 300 with gains 0.90 and
                         ' 1.00 give 0.875 at column 50.
-                        pCSVData(t, p - 1) = CSng((p - pMainData(0).Pix) * (pMainData(1).gain(t) - pMainData(0).gain(t)) / (pMainData(1).Pix - pMainData(0).Pix) + pMainData(0).gain(t))
+                        pCSVData(t, p - 1) = (p - pMainData(0).Pix) * (pMainData(1).gain(t) - pMainData(0).gain(t)) / (pMainData(1).Pix - pMainData(0).Pix) + pMainData(0).gain(t)
                     Else
                         ' Columns past the last position extrapolate along the line through the
                         ' last two positions.
                         If p > pMainData(UBound(pMainData)).Pix Then
-                            pCSVData(t, p - 1) = CSng((p - pMainData(UBound(pMainData)).Pix) * (pMainData(UBound(pMainData)).gain(t) - pMainData(UBound(pMainData) - 1).gain(t)) / (pMainData(UBound(pMainData)).Pix - pMainData(UBound(pMainData) - 1).Pix) + pMainData(UBound(pMainData)).gain(t))
+                            pCSVData(t, p - 1) = (p - pMainData(UBound(pMainData)).Pix) * (pMainData(UBound(pMainData)).gain(t) - pMainData(UBound(pMainData) - 1).gain(t)) / (pMainData(UBound(pMainData)).Pix - pMainData(UBound(pMainData) - 1).Pix) + pMainData(UBound(pMainData)).gain(t)
                         Else
                             ' Between positions the gain is interpolated linearly. With the
                             ' numbers above, column 200 gets 0.95.
                             For s = 0 To PixelNumber - 1
                                 If p > pMainData(s).Pix And p <= pMainData(s + 1).Pix Then
-                                    pCSVData(t, p - 1) = CSng((p - pMainData(s).Pix) * (pMainData(s + 1).gain(t) - pMainData(s).gain(t)) / (pMainData(s + 1).Pix - pMainData(s).Pix) + pMainData(s).gain(t))
+                                    pCSVData(t, p - 1) = (p - pMainData(s).Pix) * (pMainData(s + 1).gain(t) - pMainData(s).gain(t)) / (pMainData(s + 1).Pix - pMainData(s).Pix) + pMainData(s).gain(t)
 
                                     Exit For
                                 End If
@@ -1321,8 +1321,8 @@ Public Class formMain
             ' The file holds three planes of Pixel 16-bit words, one plane per channel in the same
             ' order as the CSV columns. Its size is Pixel * 6 bytes: 12288 for 2K and 24576 for
             ' 4K.
-            Dim data(CInt(Pixel * 3 * 2 - 1)) As Byte
-            Dim dataf(CInt(Pixel * 3 * 2 - 1)) As Byte
+            Dim data(Pixel * 3 * 2 - 1) As Byte
+            Dim dataf(Pixel * 3 * 2 - 1) As Byte
 
             For P = 0 To Pixel - 1
                 If pRGBMode = eRGBMode.nGRB Then
@@ -1330,52 +1330,52 @@ Public Class formMain
                     ' bits are cleared. For example, 0.95 becomes 31130 (&H799A), is masked to
                     ' &H7990, and is stored low byte first as 90 79. Gains are at most 1, so the
                     ' value fits in 16 bits. CLng rounds half to even.
-                    rval = CLng(CSng(pCSVData(1, P) * 32768)) And &HFFF0
+                    rval = CLng(pCSVData(1, P) * 32768) And &HFFF0
                     data(P * 2) = CByte(rval And &HFF)
                     data(P * 2 + 1) = CByte((rval \ &H100) And &HFF)
 
-                    rval = CLng(CSng(pCSVData(0, P) * 32768)) And &HFFF0
+                    rval = CLng(pCSVData(0, P) * 32768) And &HFFF0
                     ' The second plane starts at byte Pixel * 2 and the third at Pixel * 4.
                     data(Pixel * 2 + P * 2) = CByte(rval And &HFF)
                     data(Pixel * 2 + P * 2 + 1) = CByte((rval \ &H100) And &HFF)
 
-                    rval = CLng(CSng(pCSVData(2, P) * 32768)) And &HFFF0
+                    rval = CLng(pCSVData(2, P) * 32768) And &HFFF0
                     data(Pixel * 4 + P * 2) = CByte(rval And &HFF)
                     data(Pixel * 4 + P * 2 + 1) = CByte((rval \ &H100) And &HFF)
                     ' The flip table takes columns in reverse: entry P reads column Pixel - 1 - P.
-                    fval = CLng(CSng(pCSVData(1, Pixel - 1 - P) * 32768)) And &HFFF0
+                    fval = CLng(pCSVData(1, Pixel - 1 - P) * 32768) And &HFFF0
                     dataf(P * 2) = CByte(fval And &HFF)
                     dataf(P * 2 + 1) = CByte((fval \ &H100) And &HFF)
 
-                    fval = CLng(CSng(pCSVData(0, Pixel - 1 - P) * 32768)) And &HFFF0
+                    fval = CLng(pCSVData(0, Pixel - 1 - P) * 32768) And &HFFF0
                     dataf(Pixel * 2 + P * 2) = CByte(fval And &HFF)
                     dataf(Pixel * 2 + P * 2 + 1) = CByte((fval \ &H100) And &HFF)
 
-                    fval = CLng(CSng(pCSVData(2, Pixel - 1 - P) * 32768)) And &HFFF0
+                    fval = CLng(pCSVData(2, Pixel - 1 - P) * 32768) And &HFFF0
                     dataf(Pixel * 4 + P * 2) = CByte(fval And &HFF)
                     dataf(Pixel * 4 + P * 2 + 1) = CByte((fval \ &H100) And &HFF)
 
                 ElseIf pRGBMode = eRGBMode.nGBR Then
-                    rval = CLng(CSng(pCSVData(1, P) * 32768)) And &HFFF0
+                    rval = CLng(pCSVData(1, P) * 32768) And &HFFF0
                     data(P * 2) = CByte(rval And &HFF)
                     data(P * 2 + 1) = CByte((rval \ &H100) And &HFF)
 
-                    rval = CLng(CSng(pCSVData(2, P) * 32768)) And &HFFF0
+                    rval = CLng(pCSVData(2, P) * 32768) And &HFFF0
                     data(Pixel * 2 + P * 2) = CByte(rval And &HFF)
                     data(Pixel * 2 + P * 2 + 1) = CByte((rval \ &H100) And &HFF)
 
-                    rval = CLng(CSng(pCSVData(0, P) * 32768)) And &HFFF0
+                    rval = CLng(pCSVData(0, P) * 32768) And &HFFF0
                     data(Pixel * 4 + P * 2) = CByte(rval And &HFF)
                     data(Pixel * 4 + P * 2 + 1) = CByte((rval \ &H100) And &HFF)
 
-                    fval = CLng(CSng(pCSVData(1, Pixel - 1 - P) * 32768)) And &HFFF0
+                    fval = CLng(pCSVData(1, Pixel - 1 - P) * 32768) And &HFFF0
                     dataf(P * 2) = CByte(fval And &HFF)
                     dataf(P * 2 + 1) = CByte((fval \ &H100) And &HFF)
-                    fval = CLng(CSng(pCSVData(2, Pixel - 1 - P) * 32768)) And &HFFF0
+                    fval = CLng(pCSVData(2, Pixel - 1 - P) * 32768) And &HFFF0
                     dataf(Pixel * 2 + P * 2) = CByte(fval And &HFF)
                     dataf(Pixel * 2 + P * 2 + 1) = CByte((fval \ &H100) And &HFF)
 
-                    fval = CLng(CSng(pCSVData(0, Pixel - 1 - P) * 32768)) And &HFFF0
+                    fval = CLng(pCSVData(0, Pixel - 1 - P) * 32768) And &HFFF0
                     dataf(Pixel * 4 + P * 2) = CByte(fval And &HFF)
                     dataf(Pixel * 4 + P * 2 + 1) = CByte((fval \ &H100) And &HFF)
                 End If
@@ -2264,9 +2264,9 @@ Public Class formMain
             ' are dropped, and the rest are averaged. For example, with pAveNum 3, reads of 100,
             ' 102, 98, 150 and 101 sum to 551. Removing 150 and 98 leaves 303, which gives 101.
             ' pAveNum must be at least 1.
-            retEV(t) = (tmpEV(t) - maxEV(t) - minEV(t)) / CInt(pAveNum)
-            retx(t) = (tmpx(t) - maxx(t) - minx(t)) / CInt(pAveNum)
-            rety(t) = (tmpy(t) - maxy(t) - miny(t)) / CInt(pAveNum)
+            retEV(t) = (tmpEV(t) - maxEV(t) - minEV(t)) / pAveNum
+            retx(t) = (tmpx(t) - maxx(t) - minx(t)) / pAveNum
+            rety(t) = (tmpy(t) - maxy(t) - miny(t)) / pAveNum
         Next
 
         Return True
@@ -2425,9 +2425,9 @@ Public Class formMain
                     If minx > px(0) Then minx = px(0)
                 End If
             Next
-            retEV(a) = (sumEV - maxEV - minEV) / CInt(pAveNum)
-            retx(a) = (sumx - maxx - minx) / CInt(pAveNum)
-            rety(a) = (sumy - maxy - miny) / CInt(pAveNum)
+            retEV(a) = (sumEV - maxEV - minEV) / pAveNum
+            retx(a) = (sumx - maxx - minx) / pAveNum
+            rety(a) = (sumy - maxy - miny) / pAveNum
 
             ' The single reading is stored in index 0 and copied to indexes 1 to 12, then the loop
             ' ends.
@@ -2566,7 +2566,7 @@ Public Class formMain
                     If minEV > EV(0) Then minEV = EV(0)
                 End If
             Next
-            retcal(i) = (sumEV - maxEV - minEV) / CInt(pAveNum)
+            retcal(i) = (sumEV - maxEV - minEV) / pAveNum
 
         Next
 
@@ -2699,7 +2699,7 @@ RetryPixel:
                         If minEV > EV(0) Then minEV = EV(0)
                     End If
                 Next
-                com_R(m) = (sumEV - maxEV - minEV) / CInt(pAveNum)
+                com_R(m) = (sumEV - maxEV - minEV) / pAveNum
                 ' Each position's reading must be within ±15 % of the reference for the same
                 ' colour. With a reference of 200, values from 170 to 230 pass.
                 If ((com_R(m) / retcal(m)) > 1.15) Or ((com_R(m) / retcal(m)) < 0.85) Then
