@@ -92,7 +92,6 @@ Module MDL_COMM_PJ
         Dim lCheckSum As Double
         Dim SendCommands() As Byte
         Dim ilen As Short
-        Dim rcvBuf() As Byte
         Dim i As Integer
 
         Try

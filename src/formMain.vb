@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Runtime.CompilerServices
-
 Public Class formMain
     Public Enum eMainStatus
         nERROR = -1
@@ -565,16 +562,12 @@ Public Class formMain
     ''' While pCalibmode stays True, formUpdate keeps Measure and Save disabled.
     ''' </summary>
     Private Sub btCALIB_Click(sender As Object, e As EventArgs) Handles btCALIB.Click
-        Dim GrayValue() As Object = {"RED", "GREEN", "BLUE"}
-        Dim form As Form = New formInput
-        Dim sw As DateTime
         Dim p As Integer
         Dim t As Integer
         Dim measR() As Single
         Dim measG() As Single
         Dim measB() As Single
 
-        sw = DateTime.Now
         pIsCancel = False
         pAutoMode = False
         pMeasMode = eMeasMode.nAuto
@@ -2885,17 +2878,12 @@ RetryPixel:
 
 
     Public Function CalibtoFile() As Boolean
-        Dim dmy(2) As Object
         Dim i As Integer
         Dim p As Integer
         Dim y As String
         Dim m As String
         Dim d As String
         Dim tm As String
-
-        dmy(0) = "R"
-        dmy(1) = "G"
-        dmy(2) = "B"
 
         Try
             y = Now.ToString("yyyy")
