@@ -187,13 +187,13 @@ Public Class formMain
     ''' </summary>
     Private Sub btMEAS_Click(sender As Object, e As EventArgs) Handles btMEAS.Click
 
-        Dim GrayValue() As Object = {"RED", "GREEN", "BLUE", "WHITE"}
+        Dim ColorName() As Object = {"RED", "GREEN", "BLUE", "WHITE"}
         Dim form As Form = New formInput
         Dim sw As DateTime
         Dim ed As TimeSpan
-        Dim gainmin As Single
-        Dim meanpixel As Single
-        Dim totalorgbrt As Single
+        Dim gainmax As Single
+        Dim maxbrt As Single
+        Dim minratio As Single
 
         Dim p As Integer
         Dim t As Integer
@@ -235,7 +235,7 @@ Public Class formMain
             Dim wx(PixelNumber - 1) As Single
             Dim wy(PixelNumber - 1) As Single
             Dim wEV(PixelNumber - 1) As Single
-            gainmin = 0
+            gainmax = 0
 
             ' p runs 0 to 3 and is cast to eCol, so the order must stay R, G, B, W as in that
             ' enum. brt, xy_x, xy_y and orgbrt are sized for these four.
@@ -265,7 +265,7 @@ Public Class formMain
                     End If
                 End If
                 If pMeasMode = eMeasMode.nManual Then
-                    pInfo = GrayValue(p)
+                    pInfo = ColorName(p)
                     If form.ShowDialog() = DialogResult.Abort Then
                         pErrorCode = "999"
                         pErrorCmmt = "User Canceled!!"
@@ -333,9 +333,9 @@ Public Class formMain
             Next
 
             'Calc Gain
-            Dim WbInitRing(PixelNumber - 1) As Single
-            Dim WyRing(PixelNumber - 1) As Single
-            Dim WbRing(PixelNumber - 1) As Single
+            Dim WsumXYZRing(PixelNumber - 1) As Single
+            Dim WsumXRing(PixelNumber - 1) As Single
+            Dim WsumYRing(PixelNumber - 1) As Single
             Dim WwxWB(PixelNumber - 1) As Single
             Dim WwyWB(PixelNumber - 1) As Single
             Dim RxGainring(PixelNumber - 1) As Single
@@ -356,17 +356,17 @@ Public Class formMain
                 ' For each position, the sum of Y/y over R, G and B is the X+Y+Z total of the
                 ' mixed primaries. The x-weighted sum is the X total, and the plain sum is the Y
                 ' total. The inputs come from brt, which already includes the calibration coef.
-                WbInitRing(p) = pMainData(p).brt(0) / pMainData(p).xy_y(0) + pMainData(p).brt(1) / pMainData(p).xy_y(1) + pMainData(p).brt(2) / pMainData(p).xy_y(2)
-                WyRing(p) = pMainData(p).xy_x(0) * pMainData(p).brt(0) / pMainData(p).xy_y(0) + pMainData(p).xy_x(1) * pMainData(p).brt(1) / pMainData(p).xy_y(1) + pMainData(p).xy_x(2) * pMainData(p).brt(2) / pMainData(p).xy_y(2)
-                WbRing(p) = pMainData(p).brt(0) + pMainData(p).brt(1) + pMainData(p).brt(2)
+                WsumXYZRing(p) = pMainData(p).brt(0) / pMainData(p).xy_y(0) + pMainData(p).brt(1) / pMainData(p).xy_y(1) + pMainData(p).brt(2) / pMainData(p).xy_y(2)
+                WsumXRing(p) = pMainData(p).xy_x(0) * pMainData(p).brt(0) / pMainData(p).xy_y(0) + pMainData(p).xy_x(1) * pMainData(p).brt(1) / pMainData(p).xy_y(1) + pMainData(p).xy_x(2) * pMainData(p).brt(2) / pMainData(p).xy_y(2)
+                WsumYRing(p) = pMainData(p).brt(0) + pMainData(p).brt(1) + pMainData(p).brt(2)
 
                 If pCalcMode = eCalcMode.nCalcM1 Then 'Org計算
                     ' In nCalcM1, every position uses the raw luminances of position index 6
                     ' combined with its own chromaticities. Position 6 must therefore have nonzero
                     ' readings, and every y must be nonzero.
-                    WbInitRing(p) = pMainData(6).orgbrt(0) / pMainData(p).xy_y(0) + pMainData(6).orgbrt(1) / pMainData(p).xy_y(1) + pMainData(6).orgbrt(2) / pMainData(p).xy_y(2)
-                    WyRing(p) = pMainData(p).xy_x(0) * pMainData(6).orgbrt(0) / pMainData(p).xy_y(0) + pMainData(p).xy_x(1) * pMainData(6).orgbrt(1) / pMainData(p).xy_y(1) + pMainData(p).xy_x(2) * pMainData(6).orgbrt(2) / pMainData(p).xy_y(2)
-                    WbRing(p) = pMainData(6).orgbrt(0) + pMainData(6).orgbrt(1) + pMainData(6).orgbrt(2)
+                    WsumXYZRing(p) = pMainData(6).orgbrt(0) / pMainData(p).xy_y(0) + pMainData(6).orgbrt(1) / pMainData(p).xy_y(1) + pMainData(6).orgbrt(2) / pMainData(p).xy_y(2)
+                    WsumXRing(p) = pMainData(p).xy_x(0) * pMainData(6).orgbrt(0) / pMainData(p).xy_y(0) + pMainData(p).xy_x(1) * pMainData(6).orgbrt(1) / pMainData(p).xy_y(1) + pMainData(p).xy_x(2) * pMainData(6).orgbrt(2) / pMainData(p).xy_y(2)
+                    WsumYRing(p) = pMainData(6).orgbrt(0) + pMainData(6).orgbrt(1) + pMainData(6).orgbrt(2)
                 End If
 
             Next
@@ -376,8 +376,8 @@ Public Class formMain
                 ' chromaticity of the centre mix. For example, centre R Y 100 x 0.64 y 0.33, G Y
                 ' 300 x 0.30 y 0.60 and B Y 50 x 0.15 y 0.06 give X+Y+Z 1636.4, X 468.9 and Y 450.
                 ' The target is then x 0.2866, y 0.2750.
-                WwxWB(p) = WyRing(6) / WbInitRing(6)
-                WwyWB(p) = WbRing(6) / WbInitRing(6)
+                WwxWB(p) = WsumXRing(6) / WsumXYZRing(6)
+                WwyWB(p) = WsumYRing(6) / WsumXYZRing(6)
             Next
 
             For p = 0 To PixelNumber - 1
@@ -423,20 +423,20 @@ Public Class formMain
 
             ' 20170424 Coef固定しない
             For p = 0 To PixelNumber - 1
-                ' gainmin ends as the largest of the three ratios. Dividing by it makes the
+                ' gainmax ends as the largest of the three ratios. Dividing by it makes the
                 ' strongest channel exactly 1 and the others below 1, so the gains only attenuate.
                 ' With the numbers above the gains are 0.770, 0.900 and 1.000.
-                gainmin = RxyGain(p)
-                If gainmin < GxyGain(p) Then
-                    gainmin = GxyGain(p)
+                gainmax = RxyGain(p)
+                If gainmax < GxyGain(p) Then
+                    gainmax = GxyGain(p)
                 End If
-                If gainmin < BxyGain(p) Then
-                    gainmin = BxyGain(p)
+                If gainmax < BxyGain(p) Then
+                    gainmax = BxyGain(p)
                 End If
 
-                pMainData(p).gain(0) = RxyGain(p) / gainmin
-                pMainData(p).gain(1) = GxyGain(p) / gainmin
-                pMainData(p).gain(2) = BxyGain(p) / gainmin
+                pMainData(p).gain(0) = RxyGain(p) / gainmax
+                pMainData(p).gain(1) = GxyGain(p) / gainmax
+                pMainData(p).gain(2) = BxyGain(p) / gainmax
 
                 For t = 0 To 2
                     ' Rows 10 to 12 are the Gain rows.
@@ -451,21 +451,21 @@ Public Class formMain
                 For p = 0 To 2
 
                     For t = 0 To PixelNumber - 1
-                        ' meanpixel ends as the largest brt over all positions for this colour.
+                        ' maxbrt ends as the largest brt over all positions for this colour.
                         ' normal is therefore 1 at the brightest position and below 1 elsewhere. A
                         ' colour whose readings are all zero divides by zero.
                         pMainData(t).brt(p) = CInt(CSng(pMainData(t).orgbrt(p)) * pMainData(t).coef(p) * pMainData(t).colorcoef(p))
                         If t = 0 Then
-                            meanpixel = pMainData(t).brt(p)
+                            maxbrt = pMainData(t).brt(p)
                         Else
-                            If meanpixel < pMainData(t).brt(p) Then
-                                meanpixel = pMainData(t).brt(p)
+                            If maxbrt < pMainData(t).brt(p) Then
+                                maxbrt = pMainData(t).brt(p)
                             End If
                         End If
 
                     Next
                     For t = 0 To PixelNumber - 1
-                        pMainData(t).normal(p) = CSng(pMainData(t).brt(p)) / meanpixel
+                        pMainData(t).normal(p) = CSng(pMainData(t).brt(p)) / maxbrt
                     Next
                 Next
                 ' This loop must follow the complete first loop. normalRatio for R and B divides
@@ -474,21 +474,21 @@ Public Class formMain
                 ' gains come out as 1.
                 For p = 0 To 2
                     For t = 0 To PixelNumber - 1
-                        ' totalorgbrt ends as the smallest ratio across positions. The gain
+                        ' minratio ends as the smallest ratio across positions. The gain
                         ' (smallest ratio / own ratio) brings every position down to the weakest
                         ' one. For example, ratios of 0.9, 1.0 and 1.1 give gains of 1.000, 0.900
                         ' and 0.818.
                         pMainData(t).normalRatio(p) = pMainData(t).normal(p) / pMainData(t).normal(1)
                         If t = 0 Then
-                            totalorgbrt = pMainData(t).normalRatio(p)
+                            minratio = pMainData(t).normalRatio(p)
                         Else
-                            If totalorgbrt > pMainData(t).normalRatio(p) Then
-                                totalorgbrt = pMainData(t).normalRatio(p)
+                            If minratio > pMainData(t).normalRatio(p) Then
+                                minratio = pMainData(t).normalRatio(p)
                             End If
                         End If
                     Next
                     For t = 0 To PixelNumber - 1
-                        pMainData(t).gain(p) = totalorgbrt / pMainData(t).normalRatio(p)
+                        pMainData(t).gain(p) = minratio / pMainData(t).normalRatio(p)
                         DataGridView1(t, eRow.nGainR + p + 6).Value = pMainData(t).gain(p).ToString("0.0000")
 
                     Next
@@ -1389,7 +1389,7 @@ Public Class formMain
     ''' are swallowed, so a log failure never changes the run's status.
     ''' </summary>
     Public Sub logtoFile()
-        Dim GrayValue() As Object = {"R", "G", "B", "W"}
+        Dim ColorName() As Object = {"R", "G", "B", "W"}
         Dim w As String
         Dim p As Integer
         Dim t As Integer
@@ -1406,17 +1406,17 @@ Public Class formMain
             w = w & vbCrLf
 
             For t = 0 To 3
-                w = w & "measure_x" & GrayValue(t) & ","
+                w = w & "measure_x" & ColorName(t) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).xy_x(t).ToString & ","
                 Next
                 w = w & vbCrLf
-                w = w & "measure_y" & GrayValue(t) & ","
+                w = w & "measure_y" & ColorName(t) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).xy_y(t).ToString & ","
                 Next
                 w = w & vbCrLf
-                w = w & "measure_brt" & GrayValue(t) & ","
+                w = w & "measure_brt" & ColorName(t) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).orgbrt(t).ToString & ","
                 Next
@@ -1424,7 +1424,7 @@ Public Class formMain
             Next
 
             For s = 0 To 2
-                w = w & "brt_coef" & GrayValue(s) & ","
+                w = w & "brt_coef" & ColorName(s) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).coef(s).ToString & ","
                 Next
@@ -1432,7 +1432,7 @@ Public Class formMain
             Next
 
             For q = 0 To 2
-                w = w & "color_coef" & GrayValue(q) & ","
+                w = w & "color_coef" & ColorName(q) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).colorcoef(q).ToString & ","
                 Next
@@ -1440,7 +1440,7 @@ Public Class formMain
             Next
 
             For s = 0 To 2
-                w = w & "brt" & GrayValue(s) & ","
+                w = w & "brt" & ColorName(s) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).brt(s).ToString & ","
                 Next
@@ -1448,7 +1448,7 @@ Public Class formMain
             Next
 
             For s = 0 To 2
-                w = w & "normal" & GrayValue(s) & ","
+                w = w & "normal" & ColorName(s) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).normal(s).ToString("0.0000") & ","
                 Next
@@ -1456,7 +1456,7 @@ Public Class formMain
             Next
 
             For s = 0 To 2
-                w = w & "normalR_" & GrayValue(s) & ","
+                w = w & "normalR_" & ColorName(s) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).normalRatio(s).ToString("0.0000") & ","
                 Next
@@ -1464,7 +1464,7 @@ Public Class formMain
             Next
 
             For s = 0 To 2
-                w = w & "gain" & GrayValue(s) & ","
+                w = w & "gain" & ColorName(s) & ","
                 For p = 0 To PixelNumber - 1
                     w = w & pMainData(p).gain(s).ToString("0.0000") & ","
                 Next
@@ -1516,9 +1516,9 @@ Public Class formMain
     ''' never written, so callers must read those fields after the call.
     ''' </summary>
     Public Sub irohosei(ByVal Rsx As Double, ByVal Rsy As Double, ByVal Gsx As Double, ByVal Gsy As Double, ByVal Bsx As Double, ByVal Bsy As Double, ByVal Wsx As Double, ByVal Wsy As Double, ByVal Wtargetsx As Double, ByVal Wtargetsy As Double, ByVal RLYratio As Double, ByVal GLYratio As Double, ByVal BLYratio As Double)
-        Dim bwx As Double
-        Dim bwy As Double
-        Dim bwz As Double
+        Dim RY1 As Double
+        Dim GY1 As Double
+        Dim BY1 As Double
 
         Dim RX1, RZ1, GX1, GZ1, BX1, BZ1 As Double
         Dim mixx1, mixy1, mixLum1 As Double
@@ -1561,9 +1561,9 @@ Public Class formMain
 
         ' These are the starting luminances Y for R, G and B in pass one, 1000 in total. Pass two
         ' replaces them with computed values.
-        bwx = 300 '#2
-        bwy = 600 '#2
-        bwz = 100 '#2
+        RY1 = 300
+        GY1 = 600
+        BY1 = 100
 
         flagRG1 = 1
         flagGB1 = 1
@@ -1575,18 +1575,18 @@ Public Class formMain
         ' This is the xyY to XYZ conversion: X = x*Y/y and Z = Y/y - X - Y. For example, x 0.64, y
         ' 0.33 and Y 300 give X 581.8 and Z 27.3. A y of zero divides by zero, so every primary
         ' needs a nonzero y.
-        RX1 = Rsx * bwx / Rsy
-        RZ1 = bwx / Rsy - RX1 - bwx
-        GX1 = Gsx * bwy / Gsy
-        GZ1 = bwy / Gsy - GX1 - bwy
-        BX1 = Bsx * bwz / Bsy
-        BZ1 = bwz / Bsy - BX1 - bwz
+        RX1 = Rsx * RY1 / Rsy
+        RZ1 = RY1 / Rsy - RX1 - RY1
+        GX1 = Gsx * GY1 / Gsy
+        GZ1 = GY1 / Gsy - GX1 - GY1
+        BX1 = Bsx * BY1 / Bsy
+        BZ1 = BY1 / Bsy - BX1 - BY1
 
         ' This is the chromaticity of the additive mix: x = sum X / sum(X+Y+Z) and y = sum Y /
         ' sum(X+Y+Z). It is the same formula used for the centre white in the gain calculation.
-        mixx1 = (Rsx * bwx / Rsy + Gsx * bwy / Gsy + Bsx * bwz / Bsy) / (bwx / Rsy + bwy / Gsy + bwz / Bsy)
-        mixy1 = (bwx + bwy + bwz) / (bwx / Rsy + bwy / Gsy + bwz / Bsy)
-        mixLum1 = bwx + bwy + bwz
+        mixx1 = (Rsx * RY1 / Rsy + Gsx * GY1 / Gsy + Bsx * BY1 / Bsy) / (RY1 / Rsy + GY1 / Gsy + BY1 / Bsy)
+        mixy1 = (RY1 + GY1 + BY1) / (RY1 / Rsy + GY1 / Gsy + BY1 / Bsy)
+        mixLum1 = RY1 + GY1 + BY1
 
         ' These are the slope and intercept of the line through the mix point and the white point.
         ' When both points have the same x, the line is vertical. Wa1 and Wb1 then stay zero, and
@@ -1664,16 +1664,16 @@ Public Class formMain
         ' intersection point. Each sum is then split back into X, Y and Z using the primary's own
         ' x and y. If the intersection coincides with a primary, that distance is zero and the
         ' division gives an infinite result.
-        RGtR_X1 = Rsx * (GX1 + bwy + GZ1) * ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 / ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5
-        RGtR_Y1 = Rsy * (GX1 + bwy + GZ1) * ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 / ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5
-        RGtR_Z1 = (GX1 + bwy + GZ1) * ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 / ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 - RGtR_X1 - RGtR_Y1
-        RGtG_X1 = Gsx * (RX1 + bwx + RZ1) * ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 / ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5
-        RGtG_Y1 = Gsy * (RX1 + bwx + RZ1) * ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 / ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5
-        RGtG_Z1 = (RX1 + bwx + RZ1) * ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 / ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 - RGtG_X1 - RGtG_Y1
+        RGtR_X1 = Rsx * (GX1 + GY1 + GZ1) * ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 / ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5
+        RGtR_Y1 = Rsy * (GX1 + GY1 + GZ1) * ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 / ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5
+        RGtR_Z1 = (GX1 + GY1 + GZ1) * ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 / ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 - RGtR_X1 - RGtR_Y1
+        RGtG_X1 = Gsx * (RX1 + RY1 + RZ1) * ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 / ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5
+        RGtG_Y1 = Gsy * (RX1 + RY1 + RZ1) * ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 / ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5
+        RGtG_Z1 = (RX1 + RY1 + RZ1) * ((Rsx - RGx1) ^ 2 + (Rsy - RGy1) ^ 2) ^ 0.5 / ((Gsx - RGx1) ^ 2 + (Gsy - RGy1) ^ 2) ^ 0.5 - RGtG_X1 - RGtG_Y1
 
         If RGtR_X1 > RX1 Then
             RGR_X1 = RX1
-            RGR_Y1 = bwx
+            RGR_Y1 = RY1
             RGR_Z1 = RZ1
             RGG_X1 = RGtG_X1
             RGG_Y1 = RGtG_Y1
@@ -1683,20 +1683,20 @@ Public Class formMain
             RGR_Y1 = RGtR_Y1
             RGR_Z1 = RGtR_Z1
             RGG_X1 = GX1
-            RGG_Y1 = bwy
+            RGG_Y1 = GY1
             RGG_Z1 = GZ1
         End If
 
-        GBtG_X1 = Gsx * (BX1 + bwz + BZ1) * ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 / ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5
-        GBtG_Y1 = Gsy * (BX1 + bwz + BZ1) * ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 / ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5
-        GBtG_Z1 = (BX1 + bwz + BZ1) * ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 / ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 - GBtG_X1 - GBtG_Y1
-        GBtB_X1 = Bsx * (GX1 + bwy + GZ1) * ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 / ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5
-        GBtB_Y1 = Bsy * (GX1 + bwy + GZ1) * ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 / ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5
-        GBtB_Z1 = (GX1 + bwy + GZ1) * ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 / ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 - GBtB_X1 - GBtB_Y1
+        GBtG_X1 = Gsx * (BX1 + BY1 + BZ1) * ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 / ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5
+        GBtG_Y1 = Gsy * (BX1 + BY1 + BZ1) * ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 / ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5
+        GBtG_Z1 = (BX1 + BY1 + BZ1) * ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 / ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 - GBtG_X1 - GBtG_Y1
+        GBtB_X1 = Bsx * (GX1 + GY1 + GZ1) * ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 / ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5
+        GBtB_Y1 = Bsy * (GX1 + GY1 + GZ1) * ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 / ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5
+        GBtB_Z1 = (GX1 + GY1 + GZ1) * ((Gsx - GBx1) ^ 2 + (Gsy - GBy1) ^ 2) ^ 0.5 / ((Bsx - GBx1) ^ 2 + (Bsy - GBy1) ^ 2) ^ 0.5 - GBtB_X1 - GBtB_Y1
 
         If GBtG_X1 > GX1 Then
             GBG_X1 = GX1
-            GBG_Y1 = bwy
+            GBG_Y1 = GY1
             GBG_Z1 = GZ1
             GBB_X1 = GBtB_X1
             GBB_Y1 = GBtB_Y1
@@ -1706,20 +1706,20 @@ Public Class formMain
             GBG_Y1 = GBtG_Y1
             GBG_Z1 = GBtG_Z1
             GBB_X1 = BX1
-            GBB_Y1 = bwz
+            GBB_Y1 = BY1
             GBB_Z1 = BZ1
         End If
 
-        BRtB_X1 = Bsx * (RX1 + bwx + RZ1) * ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 / ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5
-        BRtB_Y1 = Bsy * (RX1 + bwx + RZ1) * ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 / ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5
-        BRtB_Z1 = (RX1 + bwx + RZ1) * ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 / ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 - BRtB_X1 - BRtB_Y1
-        BRtR_X1 = Rsx * (BX1 + bwz + BZ1) * ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 / ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5
-        BRtR_Y1 = Rsy * (BX1 + bwz + BZ1) * ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 / ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5
-        BRtR_Z1 = (BX1 + bwz + BZ1) * ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 / ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 - BRtR_X1 - BRtR_Y1
+        BRtB_X1 = Bsx * (RX1 + RY1 + RZ1) * ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 / ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5
+        BRtB_Y1 = Bsy * (RX1 + RY1 + RZ1) * ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 / ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5
+        BRtB_Z1 = (RX1 + RY1 + RZ1) * ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 / ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 - BRtB_X1 - BRtB_Y1
+        BRtR_X1 = Rsx * (BX1 + BY1 + BZ1) * ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 / ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5
+        BRtR_Y1 = Rsy * (BX1 + BY1 + BZ1) * ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 / ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5
+        BRtR_Z1 = (BX1 + BY1 + BZ1) * ((Bsx - BRx1) ^ 2 + (Bsy - BRy1) ^ 2) ^ 0.5 / ((Rsx - BRx1) ^ 2 + (Rsy - BRy1) ^ 2) ^ 0.5 - BRtR_X1 - BRtR_Y1
 
         If BRtB_X1 > BX1 Then
             BRB_X1 = BX1
-            BRB_Y1 = bwz
+            BRB_Y1 = BY1
             BRB_Z1 = BZ1
             BRR_X1 = BRtR_X1
             BRR_Y1 = BRtR_Y1
@@ -1729,7 +1729,7 @@ Public Class formMain
             BRB_Y1 = BRtB_Y1
             BRB_Z1 = BRtB_Z1
             BRR_X1 = RX1
-            BRR_Y1 = bwx
+            BRR_Y1 = RY1
             BRR_Z1 = RZ1
         End If
 
@@ -2928,7 +2928,7 @@ RetryPixel:
         cmd = "01010B200001"
         ans = ""
 
-        If Not CmdSend_PLC(cmd, ans, PixelNumber) Then Exit Function
+        If Not CmdSend_PLC(cmd, ans, 13) Then Exit Function
         If Not ErrCheck_PLC(ans, "01", 1) Then Exit Function
 
         waitloop(0.175)
