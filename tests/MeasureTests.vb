@@ -1,4 +1,4 @@
-''' <summary>The measuring jobs with the bench: white pattern, auto measure, one head on the PLC.</summary>
+''' <summary>Measuring with the bench: white pattern, auto measure, one head on the PLC.</summary>
 Public Class MeasureTests
     Inherits Rig
 
@@ -67,7 +67,7 @@ Public Class ModeTests
     End Sub
 End Class
 
-''' <summary>The measuring jobs' error paths, each ending in END.csv with its code.</summary>
+''' <summary>The measuring error paths, each ending in END.csv with its code.</summary>
 Public Class MeasureErrorTests
     Inherits Rig
 

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Each test gets its own copy of the test output folder (the program, its ini files, the host
 ''' and the bench), with its own projector port, pty links and OUT folder, and starts the bench
-''' there when its job needs the devices.
+''' there when it needs the devices.
 ''' </summary>
 Public MustInherit Class Rig
     Implements IDisposable

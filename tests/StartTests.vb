@@ -1,4 +1,4 @@
-''' <summary>The start job, its settings errors, and the manual measure through formInput.</summary>
+''' <summary>The start, its settings errors, and the manual measure through formInput.</summary>
 Public Class StartTests
     Inherits Rig
 
